@@ -58,24 +58,19 @@ Public Class GoogleTests
         Context.Response.Close()
     End Sub
 
-    Private Sub AssertSavedImage()
+    ''' <summary>
+    ''' The satellite's X wraps to 5 in the 16-wide grid, its name holds all four labels, and (5 + 3) Mod 4
+    ''' picks mirror 0; the map sends plain X and Y, the reversed zoom, and uses mirror (1 + 2) Mod 4.
+    ''' </summary>
+    <Theory>
+    <InlineData(GetType(GoogleSatellite), 21, 3, 3, "http://khm0.google.com/kh?v=33&x=tqrts")>
+    <InlineData(GetType(GoogleStreetMap), 5, 2, 1, "http://mt3.google.com/mt?x=1&y=2&zoom=15")>
+    Public Sub DownloadTileRequestsTheTileAndSavesTheImage(ByVal ServerType As Type, ByVal X As Integer, ByVal Y As Integer, ByVal Zoom As Integer, ByVal Url As String)
+        Assert.True(Download(ServerType, X, Y, Zoom, "image/png"))
+        Assert.Equal(Url, RequestedUrl)
         Using Tile As Image = Image.FromFile(Filename)
             Assert.Equal(4, Tile.Width)
         End Using
-    End Sub
-
-    <Fact>
-    Public Sub SatelliteRequestsTheWrappedQuadrantNameFromItsMirror()
-        Assert.True(Download(GetType(GoogleSatellite), 21, 3, 3, "image/png"))
-        Assert.Equal("http://khm0.google.com/kh?v=33&x=tqrts", RequestedUrl)
-        AssertSavedImage()
-    End Sub
-
-    <Fact>
-    Public Sub StreetMapRequestsPlainCoordinatesWithTheReversedZoom()
-        Assert.True(Download(GetType(GoogleStreetMap), 5, 2, 1, "image/png"))
-        Assert.Equal("http://mt3.google.com/mt?x=1&y=2&zoom=15", RequestedUrl)
-        AssertSavedImage()
     End Sub
 
     <Fact>
