@@ -80,18 +80,19 @@ Public MustInherit Class Google
         Try
             Dim Request As HttpWebRequest = CType(WebRequest.Create(ServerURL), HttpWebRequest)
             Request.UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0;Windows NT 5.1"
-            Dim Response As HttpWebResponse = CType(Request.GetResponse(), HttpWebResponse)
-            ' A response whose content type lacks "image" is reported as a failure and no file
-            ' is written.
-            Dim checkerReturn As Integer = Response.ContentType.IndexOf("image")
-            If checkerReturn > -1 Then
-                Dim Tileimage As Image = Image.FromStream(Response.GetResponseStream())
-                Tileimage.Save(Filename)
-                DownloadTile = True
-            Else
-                DownloadTile = False
-            End If
-            Response.Close()
+            Using Response As HttpWebResponse = CType(Request.GetResponse(), HttpWebResponse)
+                ' A response whose content type lacks "image" is reported as a failure and no file
+                ' is written.
+                Dim checkerReturn As Integer = Response.ContentType.IndexOf("image")
+                If checkerReturn > -1 Then
+                    Using Tileimage As Image = Image.FromStream(Response.GetResponseStream())
+                        Tileimage.Save(Filename)
+                    End Using
+                    DownloadTile = True
+                Else
+                    DownloadTile = False
+                End If
+            End Using
         Catch ex As System.Exception
             DownloadTile = False
         End Try
