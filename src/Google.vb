@@ -83,8 +83,7 @@ Public MustInherit Class Google
             Using Response As HttpWebResponse = CType(Request.GetResponse(), HttpWebResponse)
                 ' A response whose content type lacks "image" is reported as a failure and no file
                 ' is written.
-                Dim checkerReturn As Integer = Response.ContentType.IndexOf("image")
-                If checkerReturn > -1 Then
+                If Response.ContentType.IndexOf("image") > -1 Then
                     Using Tileimage As Image = Image.FromStream(Response.GetResponseStream())
                         Tileimage.Save(Filename)
                     End Using

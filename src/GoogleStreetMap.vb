@@ -33,8 +33,7 @@ Public Class GoogleStreetMap : Inherits Google
             Dim Request As HttpWebRequest = CType(WebRequest.Create(ServerURL), HttpWebRequest)
             Request.UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0;Windows NT 5.1"
             Using Response As HttpWebResponse = CType(Request.GetResponse(), HttpWebResponse)
-                Dim checkerReturn As Integer = Response.ContentType.IndexOf("image")
-                If checkerReturn > -1 Then
+                If Response.ContentType.IndexOf("image") > -1 Then
                     Using Tileimage As Image = Image.FromStream(Response.GetResponseStream)
                         Tileimage.Save(Filename)
                     End Using
