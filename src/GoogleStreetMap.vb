@@ -24,9 +24,9 @@ Public Class GoogleStreetMap : Inherits Google
         X = X Mod Matrixwidth
         Y = Y Mod Matrixwidth
 
-        ' Minus binds tighter than &, so 16 - Zoom is computed before joining. The server's
+        ' Minus binds tighter than &, so MaximumZoom - Zoom is computed before joining. The server's
         ' zoom runs the other way: Zoom 0 sends 16 and Zoom 16 sends 0.
-        Dim TileKey As String = X & "&y=" & Y & "&zoom=" & 16 - Zoom
+        Dim TileKey As String = X & "&y=" & Y & "&zoom=" & MaximumZoom - Zoom
         Dim ServerIndex As Integer = (X + Y) Mod 4
         Dim ServerURL As String = URL(ServerIndex) & TileKey
         Try
